@@ -183,10 +183,10 @@ Public Class cAVI
                 frametime = frametime + 1
 
             Else
-                ' Elapsed seconds times 1000 / _speed gives the frame index. Example: 2500 ms with
-                ' _speed 25 gives 2.5 * 40 = 100. Assigning the Double to the Int32 rounds to the
-                ' nearest integer.
-                frametime = (CType((timeexpended / 1000), Double) * (1000 / _speed))
+                ' Elapsed seconds times _speed (frames per second) gives the frame index. Example:
+                ' 2500 ms with _speed 25 gives 2.5 * 25 = 62.5. Assigning the Double to the Int32
+                ' rounds to the nearest integer, to even on a tie: 62.
+                frametime = (CType((timeexpended / 1000), Double) * _speed)
 
                 ' Past the last frame, frame 0 is shown and initcapture is set again, so the next
                 ' call restarts the clock and playback loops.
@@ -730,11 +730,11 @@ Public Class MyDerivedMediaStreamSource
 
     Public Function startVideo(ByVal fname As String) As Boolean
 
-        avi.openVideo(fname)
+        Dim opened As Boolean = avi.openVideo(fname)
         ' The buffer is sized from frameSize. If openVideo fails on a fresh instance, frameSize is
         ' 0 and the array is empty.
         ReDim RGBA_Sample(avi.frameSize - 1)
-        Return True
+        Return opened
 
     End Function
 
