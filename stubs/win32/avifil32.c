@@ -91,6 +91,7 @@ static void walk(File *f, uint32_t from, uint32_t to)
     while (from + 8 <= to) {
         uint32_t size = word(f->data + from + 4), at = from + 8;
         const unsigned char *id = f->data + from;
+        uint32_t number = (uint32_t)(id[0] - '0') * 10 + (uint32_t)(id[1] - '0'); /* of ##db, ##dc */
         if (size > to - at)
             break;
         if (!memcmp(id, "LIST", 4) && size >= 4) {
@@ -103,9 +104,9 @@ static void walk(File *f, uint32_t from, uint32_t to)
         } else if (!memcmp(id, "strf", 4) && f->streams) {
             memcpy(&f->stream[f->streams - 1].format, f->data + at,
                    size < sizeof(BITMAPINFOHEADER) ? size : sizeof(BITMAPINFOHEADER));
-        } else if ((id[2] == 'd' && (id[3] == 'b' || id[3] == 'c')) && id[0] >= '0' && id[0] <= '9'
-                   && id[1] >= '0' && id[1] <= '9' && (uint32_t)((id[0] - '0') * 10 + id[1] - '0') < f->streams) {
-            Stream *s = &f->stream[(id[0] - '0') * 10 + id[1] - '0'];
+        } else if (id[2] == 'd' && (id[3] == 'b' || id[3] == 'c') && id[0] >= '0' && id[0] <= '9'
+                   && id[1] >= '0' && id[1] <= '9' && number < f->streams) {
+            Stream *s = &f->stream[number];
             if (s->frames == s->capacity) {
                 s->capacity = s->capacity ? s->capacity * 2 : 64;
                 s->offset = realloc(s->offset, s->capacity * sizeof *s->offset);
