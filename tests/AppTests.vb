@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Public Class AppTests
 
     Private Shared Function Rendered(ByVal output As String) As String()

@@ -1,9 +1,5 @@
 ' Stands in for Silverlight 5's System.Windows.Controls namespace, with only the elements and members
 ' that the project uses. The media element shows each sample as a line on standard output.
-Imports System.Globalization
-Imports System.IO
-Imports System.Threading
-Imports System.Windows.Media
 
 Namespace System.Windows.Controls
 

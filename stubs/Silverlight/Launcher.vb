@@ -1,6 +1,5 @@
 ' Stands in for the Silverlight host that runs an application out of the browser, as a console
 ' program: buttons are clicked by typing their content, one line at a time.
-Imports System.Windows.Controls
 
 Namespace System.Windows
 

@@ -1,6 +1,5 @@
 ' Stands in for Silverlight 5's System.Windows.Media namespace: the media stream source that a
 ' MediaElement drives, and the types it reports with, with only the members that the project uses.
-Imports System.IO
 
 Namespace System.Windows.Media
 

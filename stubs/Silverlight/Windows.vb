@@ -1,8 +1,5 @@
 ' Stands in for Silverlight 5's System.Windows namespace: the application, the element tree, the
 ' deployment's dispatcher and the message box, with only the members that the project calls.
-Imports System.IO
-Imports System.Windows.Controls
-Imports System.Windows.Threading
 
 Namespace System.Windows
 
