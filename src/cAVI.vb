@@ -59,6 +59,9 @@ Public Class cAVI
     ''' </remarks>
     Public Function openVideo(ByVal filename As String) As Boolean
 
+        ' closeStream's AVIFileExit balances this once the video is open.
+        cAVIDefs.AVIFileInit()
+
         ' Any nonzero result is an error code. The handle is cleared so releaseHandles and
         ' closeStream skip it.
         Dim bRet As Int32 = cAVIDefs.AVIFileOpen(pAVIFile, filename, 32, 0)
@@ -76,10 +79,10 @@ Public Class cAVI
         End If
         firstFrame = cAVIDefs.AVIStreamStart(pAVIStream)
         numFrames = cAVIDefs.AVIStreamLength(pAVIStream)
-        ' dwRate must be positive because it becomes _speed, which divides the elapsed time in
-        ' returnFrameBytes and the sample timestamp step.
+        ' dwRate and dwScale must be positive because _speed, the frame rate dwRate / dwScale,
+        ' scales the elapsed time in returnFrameBytes and divides the sample timestamp step.
         bRet = cAVIDefs.AVIStreamInfo(pAVIStream, streamInfo, Marshal.SizeOf(streamInfo))
-        If bRet <> 0 OrElse streamInfo.dwRate <= 0 Then
+        If bRet <> 0 OrElse streamInfo.dwRate <= 0 OrElse streamInfo.dwScale <= 0 Then
             releaseHandles()
             Return False
         End If
@@ -98,7 +101,8 @@ Public Class cAVI
         ' * 3 = 1923 bytes, rounded up to 1924.
         Dim rowStride As Long = (width * RGBByteCount + 3) And Not 3L
 
-        _speed = streamInfo.dwRate
+        ' Rounded to whole frames per second, and at least 1. Example: 30000 / 1001 gives 30.
+        _speed = Math.Max(1L, CLng(streamInfo.dwRate / streamInfo.dwScale))
 
         ' The requested output is uncompressed 24-bit bottom-up RGB at the stream's own size.
         ' AVIStreamGetFrameOpen returns 0 if no decompressor can produce it.
@@ -277,18 +281,21 @@ Public Class cAVI
 
     Public Sub closeStream()
 
-        ' Same release order as releaseHandles, followed by AVIFileExit for the library as a
-        ' whole.
+        ' Same release order and zeroing as releaseHandles, followed by AVIFileExit for the
+        ' library as a whole.
         If Not pGetFrameObj = 0 Then
             cAVIDefs.AVIStreamGetFrameClose(pGetFrameObj)
+            pGetFrameObj = 0
         End If
 
         If Not pAVIStream = 0 Then
             cAVIDefs.AVIStreamRelease(pAVIStream)
+            pAVIStream = 0
         End If
 
         If Not pAVIFile = 0 Then
             cAVIDefs.AVIFileRelease(pAVIFile)
+            pAVIFile = 0
         End If
 
         cAVIDefs.AVIFileExit()
@@ -298,8 +305,8 @@ Public Class cAVI
     End Sub
 
     ''' <summary>
-    ''' The value must stay positive because it is the divisor for the frame index and the sample
-    ''' duration. The getter narrows the Long field to Int32.
+    ''' The value must stay positive because it is the frame rate that gives the frame index and the
+    ''' divisor of the sample duration. The getter narrows the Long field to Int32.
     ''' </summary>
     Public Property playSpeed() As Int32
         Get
@@ -459,6 +466,12 @@ Public Class cAVIDefs
     ''' </summary>
     ''' <remarks>AVIFileExit should be called exactly once for each call to AVIFileInit (including any that takes place during class registration.</remarks>
     Public Declare Sub AVIFileExit Lib "avifil32.dll" ()
+
+    ''' <summary>
+    ''' Initializes the AVI file library before its first use. Each call should be balanced by one
+    ''' AVIFileExit.
+    ''' </summary>
+    Public Declare Sub AVIFileInit Lib "avifil32.dll" ()
 #End Region
 
 #Region "API CONVERSION"
@@ -724,6 +737,7 @@ Public Class MyDerivedMediaStreamSource
             ' Report that the sample has been prepared
             ReportGetSampleCompleted(videoSample)
         Catch ex As Exception
+            ReportErrorOccurred(ex.Message)
         End Try
 
     End Sub

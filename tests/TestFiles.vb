@@ -6,8 +6,9 @@ Module TestFiles
     ''' <summary>
     ''' Writes an uncompressed 24-bit AVI file, bottom-up as usual, and returns its path. The top
     ''' row of every frame is B, G, R = 1, 2, 3; the other rows of frame k are k * 60, 100, 200.
+    ''' The stream header gives the frame rate as fps * scale / scale.
     ''' </summary>
-    Function WriteAvi(ByVal width As Int32, ByVal height As Int32, ByVal fps As Int32, ByVal frames As Int32, Optional ByVal compression As Int32 = 0) As String
+    Function WriteAvi(ByVal width As Int32, ByVal height As Int32, ByVal fps As Int32, ByVal frames As Int32, Optional ByVal compression As Int32 = 0, Optional ByVal scale As Int32 = 1, Optional ByVal type As String = "vids") As String
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".avi")
         Dim stride As Int32 = (width * 3 + 3) And Not 3
         Using w As New BinaryWriter(File.Create(path))
@@ -26,8 +27,8 @@ Module TestFiles
             tag("LIST", 4 + 64 + 48)
             w.Write(Text.Encoding.ASCII.GetBytes("strl"))
             tag("strh", 56)
-            w.Write(Text.Encoding.ASCII.GetBytes("vidsDIB "))
-            For Each value As Int32 In {0, 0, 0, 1, fps, 0, frames, 0, 0, 0, 0, width Or height << 16}
+            w.Write(Text.Encoding.ASCII.GetBytes(type & "DIB "))
+            For Each value As Int32 In {0, 0, 0, scale, fps * scale, 0, frames, 0, 0, 0, 0, width Or height << 16}
                 w.Write(value)
             Next
             tag("strf", 40)

@@ -16,6 +16,11 @@ Public Class cAVITests
 
         avi.closeStream()
         Assert.False(avi.IsAVIOpen)
+
+        Dim scaled As New cAVI()
+        Assert.True(scaled.openVideo(WriteAvi(5, 3, 4, 4, scale:=1000)))
+        Assert.Equal(4, scaled.playSpeed)
+        scaled.closeStream()
     End Sub
 
     <Fact>
@@ -27,16 +32,33 @@ Public Class cAVITests
             Assert.False(avi.openVideo(fileName), fileName)
             Assert.False(avi.IsAVIOpen)
         Next
-        Assert.False(New MyDerivedMediaStreamSource().startVideo(notAvi & ".missing"))
+        Dim source As New MyDerivedMediaStreamSource()
+        Assert.False(source.startVideo(notAvi & ".missing"))
+
+        ' Played all the same, the source fails the media instead of leaving it waiting.
+        Dim output As New StringWriter(), stdout As TextWriter = Console.Out
+        Console.SetOut(output)
+        Try
+            Call New MediaElement().SetSource(source)
+            Threading.SpinWait.SpinUntil(Function() output.ToString().Contains("Media failed"), 5000)
+        Finally
+            Console.SetOut(stdout)
+        End Try
+        Assert.Contains("Media failed", output.ToString())
     End Sub
 
     <Fact>
     Public Sub ReturnFrameBytesGivesTheFrameThatTheTimeCallsForAndLoops()
+        Dim closed As New cAVI()
+        closed.openVideo(WriteAvi(5, 3, 4, 4))
+        closed.closeStream()
         Dim avi As New cAVI()
         avi.openVideo(WriteAvi(5, 3, 4, 4))
         Dim frame(avi.frameSize - 1) As Byte
         avi.returnFrameBytes(frame)
         Assert.Equal(0, frame(avi.frameSize - 4))
+        ' Opened again and failing, the closed one releases nothing of the playing one.
+        Assert.False(closed.openVideo(WriteAvi(5, 3, 4, 4, type:="auds")))
 
         Threading.Thread.Sleep(500)
         avi.returnFrameBytes(frame)

@@ -52,7 +52,8 @@ Namespace System.Windows.Controls
         ''' <summary>
         ''' Asks for one video sample at a time and renders it when the clock reaches its time
         ''' stamp: the time in seconds, width x height, and the top-left pixel as R,G,B (the raw
-        ''' RGBA sample holds B, G, R, A). Playback stalls when the source reports no sample.
+        ''' RGBA sample holds B, G, R, A). Playback stalls when the source reports no sample, and
+        ''' ends with "Media failed" when it reports an error.
         ''' </summary>
         Private Sub Play()
             Dim clock As Stopwatch = Stopwatch.StartNew()
@@ -60,6 +61,10 @@ Namespace System.Windows.Controls
                 source.Sample = Nothing
                 source.GetSampleAsync(MediaStreamType.Video)
                 Dim sample As MediaStreamSample = source.Sample
+                If source.ErrorDescription IsNot Nothing Then
+                    Console.WriteLine("Media failed: " & source.ErrorDescription)
+                    Return
+                End If
                 If sample Is Nothing OrElse stopping.WaitOne(TimeSpan.FromTicks(Math.Max(0, sample.Timestamp - clock.Elapsed.Ticks))) Then
                     Return
                 End If

@@ -6,6 +6,8 @@ Namespace System.Windows.Media
     Public MustInherit Class MediaStreamSource
         ''' <summary>What the source last reported, read by the media element that drives it.</summary>
         Friend Sample As MediaStreamSample
+        ''' <summary>The error that the source last reported, if any.</summary>
+        Friend ErrorDescription As String
 
         Protected Friend MustOverride Sub OpenMediaAsync()
         Protected Friend MustOverride Sub GetSampleAsync(ByVal mediaStreamType As MediaStreamType)
@@ -23,6 +25,10 @@ Namespace System.Windows.Media
 
         Protected Sub ReportGetSampleCompleted(ByVal mediaStreamSample As MediaStreamSample)
             Sample = mediaStreamSample
+        End Sub
+
+        Protected Sub ReportErrorOccurred(ByVal errorDescription As String)
+            Me.ErrorDescription = errorDescription
         End Sub
     End Class
 

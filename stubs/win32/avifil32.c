@@ -280,7 +280,11 @@ int32_t AVIFileRelease(int32_t pfile)
     return 0;
 }
 
-/* Every object is freed by its own release call, so nothing is left for the library as a whole. */
+/* Every object is freed by its own release call, so nothing is kept for the library as a whole. */
+void AVIFileInit(void)
+{
+}
+
 void AVIFileExit(void)
 {
 }
