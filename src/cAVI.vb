@@ -231,7 +231,7 @@ Public Class cAVI
                 ' bottom-up, while the RGBA output is written top-down.
                 For i = _frameHeight - 1 To 0 Step -1
                     For k As Int32 = 0 To _frameWidth - 1
-                        pixelPos = (i * rowStride) + (k * 3)
+                        pixelPos = (i * rowStride) + (k * RGBByteCount)
                         outRGBASample(j) = RGB_Sample(pixelPos)
                         outRGBASample((j + 1)) = RGB_Sample((pixelPos + 1))
                         outRGBASample((j + 2)) = RGB_Sample((pixelPos + 2))
@@ -240,7 +240,7 @@ Public Class cAVI
 
                         ' j runs across the whole frame and is a field, so it is reset to 0 once
                         ' the frame is done.
-                        j = j + 4
+                        j = j + RGBAByteCount
                     Next
 
                 Next
