@@ -190,7 +190,7 @@ Public Class cAVI
                 ' Elapsed seconds times _speed (frames per second) gives the frame index. Example:
                 ' 2500 ms with _speed 25 gives 2.5 * 25 = 62.5. Assigning the Double to the Int32
                 ' rounds to the nearest integer, to even on a tie: 62.
-                frametime = (CType((timeexpended / 1000), Double) * _speed)
+                frametime = timeexpended / 1000 * _speed
 
                 ' Past the last frame, frame 0 is shown and initcapture is set again, so the next
                 ' call restarts the clock and playback loops.
@@ -233,10 +233,10 @@ Public Class cAVI
                     For k As Int32 = 0 To _frameWidth - 1
                         pixelPos = (i * rowStride) + (k * RGBByteCount)
                         outRGBASample(j) = RGB_Sample(pixelPos)
-                        outRGBASample((j + 1)) = RGB_Sample((pixelPos + 1))
-                        outRGBASample((j + 2)) = RGB_Sample((pixelPos + 2))
+                        outRGBASample(j + 1) = RGB_Sample(pixelPos + 1)
+                        outRGBASample(j + 2) = RGB_Sample(pixelPos + 2)
                         'alpha channel
-                        outRGBASample((j + 3)) = 255
+                        outRGBASample(j + 3) = 255
 
                         ' j runs across the whole frame and is a field, so it is reset to 0 once
                         ' the frame is done.
