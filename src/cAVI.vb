@@ -281,22 +281,9 @@ Public Class cAVI
 
     Public Sub closeStream()
 
-        ' Same release order and zeroing as releaseHandles, followed by AVIFileExit for the
-        ' library as a whole.
-        If Not pGetFrameObj = 0 Then
-            cAVIDefs.AVIStreamGetFrameClose(pGetFrameObj)
-            pGetFrameObj = 0
-        End If
-
-        If Not pAVIStream = 0 Then
-            cAVIDefs.AVIStreamRelease(pAVIStream)
-            pAVIStream = 0
-        End If
-
-        If Not pAVIFile = 0 Then
-            cAVIDefs.AVIFileRelease(pAVIFile)
-            pAVIFile = 0
-        End If
+        ' The handles are released as in releaseHandles, followed by AVIFileExit for the library as
+        ' a whole.
+        releaseHandles()
 
         cAVIDefs.AVIFileExit()
 
